@@ -24,6 +24,21 @@ Module twTemp
     Private Const TW_ERROR_INVALID_DATE As Integer = 6000
     Private Const TW_ERROR_INVALID_TFILE As Integer = 6001
 
+    Private ReadOnly Property XL As Excel.Application
+        Get
+            'The add-in's Excel application
+            XL = ExcelDna.Integration.ExcelDnaUtil.Application
+        End Get
+    End Property
+
+    Private ReadOnly Property RandRemindValue As Integer
+        Get
+            'A fresh random whole number from 0 to 2: the reminder shows when it is 0
+            Randomize()
+            RandRemindValue = Int(Rnd() * 3)
+        End Get
+    End Property
+
     Private Function TW_LICENSE_KEY_NUMBER()
 
         TW_LICENSE_KEY_NUMBER = New String() { _
